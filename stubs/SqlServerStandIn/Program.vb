@@ -105,7 +105,7 @@ Module Program
         Dim user As String = Encoding.Unicode.GetString(field(40))
         Dim database As String = Encoding.Unicode.GetString(field(68))
         Dim builder As New NpgsqlConnectionStringBuilder With {.Host = _pgHost, .Port = _pgPort, .Username = user,
-            .Password = Encoding.Unicode.GetString(password), .Database = If(database = "", user, database)}
+            .Password = Encoding.Unicode.GetString(password), .Database = If(database = "", user, database), .Pooling = False}
         Dim pg As New NpgsqlConnection(builder.ConnectionString)
         Try
             pg.Open()

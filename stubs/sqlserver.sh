@@ -6,9 +6,9 @@ set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 port=${SQL_PORT:-14330}
 version=$(ls /etc/postgresql | sort -n | tail -n 1)
-pg_ctlcluster "$version" main start 2>/dev/null || pg_ctlcluster "$version" main status >/dev/null
-psql_admin() { su postgres -c "psql -v ON_ERROR_STOP=1 -q $*"; }
-psql_admin <<'SQL'
+pg_ctlcluster "$version" main start >/dev/null 2>&1 || pg_ctlcluster "$version" main status >/dev/null
+su postgres -c "psql -v ON_ERROR_STOP=1 -q -o /dev/null" <<'SQL'
+SET client_min_messages TO warning;
 SELECT pg_terminate_backend(pid) FROM pg_stat_activity WHERE datname = 'zalnevel';
 DROP DATABASE IF EXISTS zalnevel;
 DO $$ BEGIN
