@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Sourced by run.sh and test.sh: installs what the program needs here (Mono, Xvfb, PostgreSQL),
-# builds it, starts a display when there is none, and starts the SQL Server stand-in with the
+# starts a display when there is none, and starts the SQL Server stand-in with the
 # sample Zalnevel database.
 if ! command -v mono >/dev/null || ! command -v Xvfb >/dev/null || ! command -v pg_ctlcluster >/dev/null; then
   apt-get update -qq >/dev/null && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-complete xvfb postgresql >/dev/null || exit 1

@@ -184,12 +184,8 @@ Module Program
                     affected = rd.RecordsAffected
                 End Using
             End Using
-            If isRpc Then
-                reply.Bytes(New Byte() {&H79, 0, 0, 0, 0}) ' RETURNSTATUS 0
-                reply.Done(&HFE, If(affected >= 0, &H10, 0), Math.Max(affected, 0))
-            Else
-                reply.Done(&HFD, If(affected >= 0, &H10, 0), Math.Max(affected, 0))
-            End If
+            If isRpc Then reply.Bytes(New Byte() {&H79, 0, 0, 0, 0}) ' RETURNSTATUS 0
+            reply.Done(If(isRpc, &HFE, &HFD), If(affected >= 0, &H10, 0), Math.Max(affected, 0))
         Catch ex As Exception When TypeOf ex Is NpgsqlException OrElse TypeOf ex Is NotSupportedException OrElse TypeOf ex Is InvalidOperationException
             reply = New TdsWriter
             reply.ErrorToken(ex.Message)
