@@ -389,24 +389,19 @@ Public Class FrmSchoolMessenger
 
         Dim fi As New FileInfo(_childFileName)
         Dim parentDir = fi.DirectoryName
-        ' Replace removes every occurrence of the extension text, not only the trailing one.
-        ' "kids.txt" gives "kids_" and per-school files such as "kids_12.txt". A name with no
-        ' extension has an empty Extension, and String.Replace throws ArgumentException for an
-        ' empty search string.
-        Dim fileNameBase As String = fi.Name.Replace(fi.Extension, "").Trim() & "_"
+        ' Only the trailing extension is removed: "kids.txt" gives "kids_" and per-school files
+        ' such as "kids_12.txt"; a name with no extension keeps its whole name.
+        Dim fileNameBase As String = Path.GetFileNameWithoutExtension(fi.Name).Trim() & "_"
         ' The per-school steps share 45% of the base between campuses. With base 25 and 3
-        ' campuses, each file adds CInt(3.75) = 4. With no rows, Count is 0, the Double division
-        ' gives infinity, and CDec throws OverflowException, which is reported as a child export
-        ' error.
-        incrementMultiplier = CDec(0.45 / schoolLevelFiles.Count)
+        ' campuses, each file adds CInt(3.75) = 4. With no rows there is no per-school step.
+        If schoolLevelFiles.Count > 0 Then incrementMultiplier = CDec(0.45 / schoolLevelFiles.Count)
         Dim stb As New StringBuilder(1000000)
+        Dim writtenCodes As New HashSet(Of String)
 
         For Each kvp As KeyValuePair(Of String, StringBuilder) In schoolLevelFiles
             ' The file suffix is the CampusCode text before its first hyphen, so "12-North" gives
-            ' "12". A code with no hyphen makes IndexOf return -1 and Substring throw. Codes
-            ' sharing a prefix get the same file name, and the later write replaces the earlier
-            ' file.
-            Dim schoolCode As String = kvp.Key.Substring(0, kvp.Key.IndexOf("-")).Trim()
+            ' "12"; a code with no hyphen is used whole. Codes sharing a prefix share one file.
+            Dim schoolCode As String = kvp.Key.Split("-"c)(0).Trim()
             Dim filename = fileNameBase & schoolCode & fi.Extension
             _progressValue += CInt(_progressBaseSize * incrementMultiplier)
             UpdateProgress("Writing " & filename & " to disk")
@@ -415,7 +410,11 @@ Public Class FrmSchoolMessenger
             ' Per-school files are written beside the chosen file. The combined file is built from
             ' the same buffers in dictionary order, so its rows are grouped by campus rather than
             ' in query order.
-            SaveDataToFile(parentDir.Trim() & "\" & fileNameBase & schoolCode & fi.Extension, kvp.Value.ToString)
+            If writtenCodes.Add(schoolCode) Then
+                SaveDataToFile(parentDir.Trim() & "\" & fileNameBase & schoolCode & fi.Extension, kvp.Value.ToString)
+            Else
+                File.AppendAllText(parentDir.Trim() & "\" & fileNameBase & schoolCode & fi.Extension, kvp.Value.ToString)
+            End If
             stb.Append(kvp.Value.ToString())
         Next
 
@@ -584,21 +583,25 @@ Public Class FrmSchoolMessenger
 
         Dim fi As New FileInfo(_employeeFileName)
         Dim parentDir = fi.DirectoryName
-        Dim fileNameBase As String = fi.Name.Replace(fi.Extension, "").Trim() & "_"
-        ' Same split as the child export: 45% of the base shared between campuses, and an
-        ' OverflowException when there are no rows.
-        incrementMultiplier = CDec(0.45 / schoolLevelFiles.Count)
+        Dim fileNameBase As String = Path.GetFileNameWithoutExtension(fi.Name).Trim() & "_"
+        ' Same split and file names as the child export: 45% of the base shared between campuses.
+        If schoolLevelFiles.Count > 0 Then incrementMultiplier = CDec(0.45 / schoolLevelFiles.Count)
         Dim stb As New StringBuilder(1000000)
+        Dim writtenCodes As New HashSet(Of String)
 
         For Each kvp As KeyValuePair(Of String, StringBuilder) In schoolLevelFiles
-            Dim schoolCode As String = kvp.Key.Substring(0, kvp.Key.IndexOf("-")).Trim()
+            Dim schoolCode As String = kvp.Key.Split("-"c)(0).Trim()
             Dim filename = fileNameBase & schoolCode & fi.Extension
 
             _progressValue += CInt(_progressBaseSize * incrementMultiplier)
             UpdateProgress("Writing " & filename & " to disk")
             Application.DoEvents()
 
-            SaveDataToFile(parentDir.Trim() & "\" & fileNameBase & schoolCode & fi.Extension, kvp.Value.ToString)
+            If writtenCodes.Add(schoolCode) Then
+                SaveDataToFile(parentDir.Trim() & "\" & fileNameBase & schoolCode & fi.Extension, kvp.Value.ToString)
+            Else
+                File.AppendAllText(parentDir.Trim() & "\" & fileNameBase & schoolCode & fi.Extension, kvp.Value.ToString)
+            End If
 
             stb.Append(kvp.Value.ToString())
         Next
@@ -695,23 +698,24 @@ Public Class FrmSchoolMessenger
     Private Function GetDatabaseVersion() As Version
         Try
             Dim returnValue = New Version
-            Dim setupConnection As New SqlClient.SqlConnection(_dbConnectionString)
-            setupConnection.Open()
+            Using setupConnection As New SqlClient.SqlConnection(_dbConnectionString),
+                  getVersion As New SqlClient.SqlCommand("SELECT value FROM fn_listextendedproperty('VER', default, default, default, default, default, default )", setupConnection)
+                setupConnection.Open()
 
-            Dim getVersion As New SqlClient.SqlCommand("SELECT value FROM fn_listextendedproperty('VER', default, default, default, default, default, default )", setupConnection)
-            getVersion.CommandType = CommandType.Text
-            Dim sqlResult = getVersion.ExecuteScalar()
-            ' When the database has no 'VER' property, the scalar is Nothing and the default
-            ' Version 0.0 is returned. That is below the minimum, so startup aborts.
-            If sqlResult IsNot Nothing Then
-                Dim versionString = sqlResult.ToString
-                ' A Version built from three parts has Revision -1, which sorts below 0. Without
-                ' ".0", a database at "10.2.4721" would fail against the minimum 10.2.4721.0.
-                ' Appending it makes the two equal, so the check passes.
-                If versionString.Split("."c).Length = 3 Then versionString &= ".0"
-                returnValue = New Version(versionString)
-            End If
-            setupConnection.Close()
+                getVersion.CommandType = CommandType.Text
+                Dim sqlResult = getVersion.ExecuteScalar()
+                ' When the database has no 'VER' property, the scalar is Nothing and the default
+                ' Version 0.0 is returned. That is below the minimum, so startup aborts.
+                If sqlResult IsNot Nothing Then
+                    Dim versionString = sqlResult.ToString
+                    ' A Version built from three parts has Revision -1, which sorts below 0. Without
+                    ' ".0", a database at "10.2.4721" would fail against the minimum 10.2.4721.0.
+                    ' Appending it makes the two equal, so the check passes.
+                    If versionString.Split("."c).Length = 3 Then versionString &= ".0"
+                    returnValue = New Version(versionString)
+                End If
+                setupConnection.Close()
+            End Using
 
             Return returnValue
         Catch

@@ -24,6 +24,16 @@ Public Class ExportTests
         Assert.Equal({Amy, Cal}, Lines(Path.Combine(folder, "kids_12.txt")))
         Assert.Equal({Ben}, Lines(Path.Combine(folder, "kids_14.txt")))
         Assert.Equal(3, Directory.GetFiles(folder).Length)
+
+        ' A campus code with no hyphen names its file in full.
+        Scalar("UPDATE schools SET campus_code = '14' WHERE school_id = 2")
+        Try
+            folder = NewFolder()
+            Run(NewFolder(), $"text TBoxChildPath {folder}/kids.txt;check CkbChildren;click BtnExport;answer Yes;answer OK;click BtnClose")
+            Assert.Equal({Ben.Replace("14-South", "14")}, Lines(Path.Combine(folder, "kids_14.txt")))
+        Finally
+            Scalar("UPDATE schools SET campus_code = '14-South' WHERE school_id = 2")
+        End Try
     End Sub
 
     <Fact>
@@ -38,6 +48,16 @@ Public Class ExportTests
         Assert.Equal({Gina}, Lines(Path.Combine(folder, "staff_12.csv")))
         Assert.Equal({Hank}, Lines(Path.Combine(folder, "staff_14.csv")))
         Assert.Equal({Gina, Hank}, Lines(staff))
+
+        ' Campuses whose codes share the text before the hyphen share one file.
+        Scalar("UPDATE schools SET campus_code = '12-South' WHERE school_id = 2")
+        Try
+            folder = NewFolder()
+            Run(NewFolder(), $"text TBoxEmployeePath {folder}/staff.csv;check CkbEmployee;click BtnExport;answer Yes;answer OK;click BtnClose")
+            Assert.Equal({Gina, Hank.Replace("14-South", "12-South")}, Lines(Path.Combine(folder, "staff_12.csv")))
+        Finally
+            Scalar("UPDATE schools SET campus_code = '14-South' WHERE school_id = 2")
+        End Try
     End Sub
 
     <Fact>
