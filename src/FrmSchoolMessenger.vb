@@ -753,9 +753,7 @@ Public Class FrmSchoolMessenger
         If Not isLocked Then
             isLocked = True
             maxSize.Width += 150
-            ' The height padding is the _extraID constant, so changing the id also changes the
-            ' splash size.
-            maxSize.Height += _extraID
+            maxSize.Height += 40
             lockScreen = New LockScreenHelper.LockSplash(Me, maxSize)
             lockScreen.ShowDialog(Me)
         End If
