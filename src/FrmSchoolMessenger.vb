@@ -170,7 +170,7 @@ Public Class FrmSchoolMessenger
             Try
                 ' The usage record is posted before any file is written, so it is sent even when
                 ' the export later fails. Any error from it is ignored.
-                Dim success As Boolean = ExtraTracking.PostExtraTrackingRecord(_bamId, _extraID, _schoolId, _zalnevelUserName, "", "", _extraVersion)
+                ExtraTracking.PostExtraTrackingRecord(_bamId, _extraID, _schoolId, _zalnevelUserName, "", "", _extraVersion)
             Catch ex As Exception
                 'If this function blocks the process flow do not inhibit the extra from working
             End Try
@@ -249,7 +249,6 @@ Public Class FrmSchoolMessenger
     ''' it must run before either export starts.
     ''' </summary>
     Private Function ConfirmExportRequest() As Boolean
-        Dim ok As Boolean
         Dim msg As String
         If Me.TBoxChildPath.Text.Trim.Length > 0 AndAlso Me.TBoxEmployeePath.Text.Trim.Length = 0 Then
             msg = String.Format("Process and export only Child information to {0}?", Path.GetFileName(Me.TBoxChildPath.Text.Trim))
@@ -279,12 +278,7 @@ Public Class FrmSchoolMessenger
             End If
             _progressBaseSize = 25
         End If
-        If MessageBox.Show(msg, "Begin Export", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
-            ok = True
-        Else
-            ok = False
-        End If
-        Return ok
+        Return MessageBox.Show(msg, "Begin Export", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes
     End Function
 
     Private Sub UpdateProgress(message As String)
