@@ -405,9 +405,9 @@ Public Class FrmSchoolMessenger
             ' the same buffers in dictionary order, so its rows are grouped by campus rather than
             ' in query order.
             If writtenCodes.Add(schoolCode) Then
-                SaveDataToFile(parentDir.Trim() & "\" & fileNameBase & schoolCode & fi.Extension, kvp.Value.ToString)
+                SaveDataToFile(parentDir.Trim() & "\" & filename, kvp.Value.ToString)
             Else
-                File.AppendAllText(parentDir.Trim() & "\" & fileNameBase & schoolCode & fi.Extension, kvp.Value.ToString)
+                File.AppendAllText(parentDir.Trim() & "\" & filename, kvp.Value.ToString)
             End If
             stb.Append(kvp.Value.ToString())
         Next
@@ -592,9 +592,9 @@ Public Class FrmSchoolMessenger
             Application.DoEvents()
 
             If writtenCodes.Add(schoolCode) Then
-                SaveDataToFile(parentDir.Trim() & "\" & fileNameBase & schoolCode & fi.Extension, kvp.Value.ToString)
+                SaveDataToFile(parentDir.Trim() & "\" & filename, kvp.Value.ToString)
             Else
-                File.AppendAllText(parentDir.Trim() & "\" & fileNameBase & schoolCode & fi.Extension, kvp.Value.ToString)
+                File.AppendAllText(parentDir.Trim() & "\" & filename, kvp.Value.ToString)
             End If
 
             stb.Append(kvp.Value.ToString())
