@@ -341,7 +341,6 @@ Public Class FrmSchoolMessenger
     Private Sub ProcessChildDataByFile(ds As DataSet)
         Dim schoolLevelFiles As New Dictionary(Of String, StringBuilder)
 
-        'Add Header text
         UpdateProgress("Processing Children Data")
 
         ' One item is reused for every row. Each field read from the row is overwritten on every
@@ -543,7 +542,6 @@ Public Class FrmSchoolMessenger
     Private Sub ProcessEmployeeDataByFile(ds As DataSet)
         Dim schoolLevelFiles As New Dictionary(Of String, StringBuilder)
 
-        'Add Header text
         UpdateProgress("Processing Staff Data")
 
         Dim employeeContactItem As New StaffContactItem
